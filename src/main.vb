@@ -1036,18 +1036,17 @@ Partial Module main
 
 #Region "Handle Client Disconnects"
     Private Sub ClientPool_Disconnected(ByVal sender As Object, ByVal e As System.EventArgs) Handles ClientPool.Disconnected
-        For Each wsk As Winsock In ClientPool.Values
-            Dim RegPlayer As Integer = 0
-            Dim PreviousAdd As Integer = 0
-            For I = 1 To UBound(RemotePlayers)
-                RegPlayer = CLng(PlayerIndexPart(RemotePlayers(I)))
+        ' A direct player whose port no socket in the pool has any more has left. Relay IDs (above
+        ' 100000) never match a socket and stay.
+        For PreviousAdd = UBound(RemotePlayers) To 1 Step -1
+            Dim RegPlayer As Integer = CLng(PlayerIndexPart(RemotePlayers(PreviousAdd)))
+            For Each wsk As Winsock In ClientPool.Values
                 If wsk.RemotePort = RegPlayer Then
                     RegPlayer = 0
                     Exit For
                 End If
-                PreviousAdd = I
             Next
-            If RegPlayer > 0 Then
+            If RegPlayer > 0 And RegPlayer <= 100000 Then
                 Console.WriteLine(GetRemotePlayer(RegPlayer) & " disconnected.")
                 RemoveAt(RemotePlayers, PreviousAdd)
             End If
