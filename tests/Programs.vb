@@ -3,6 +3,9 @@ Public Class TextCollector
     Private ReadOnly Collected As New StringBuilder
     Public Ended As Boolean
 
+    Public Sub New()
+    End Sub
+
     Public Sub New(ByVal Source As Stream)
         Dim Worker As New Thread(
             Sub()
@@ -10,9 +13,7 @@ Public Class TextCollector
                 Try
                     Dim Count As Integer = Source.Read(Buffer, 0, Buffer.Length)
                     Do While Count > 0
-                        SyncLock Collected
-                            Collected.Append(Encoding.ASCII.GetString(Buffer, 0, Count))
-                        End SyncLock
+                        Add(Encoding.ASCII.GetString(Buffer, 0, Count))
                         Count = Source.Read(Buffer, 0, Buffer.Length)
                     Loop
                 Catch ex As IOException
@@ -21,6 +22,18 @@ Public Class TextCollector
             End Sub)
         Worker.IsBackground = True
         Worker.Start()
+    End Sub
+
+    Public Sub Add(ByVal More As String)
+        SyncLock Collected
+            Collected.Append(More)
+        End SyncLock
+    End Sub
+
+    Public Sub Clear()
+        SyncLock Collected
+            Collected.Clear()
+        End SyncLock
     End Sub
 
     Public ReadOnly Property Text As String
