@@ -189,7 +189,7 @@ Partial Module main
             End If
         Next
         If ProxyConnector.State = WinsockStates.Connected Then
-            ProxyConnector.Send("<packet><to>all</to><payload>" & TextToSend & "</payload></packet>")
+            ProxyConnector.Send("<packet><to>" & IIf(direction < 0, "all", direction) & "</to><payload>" & TextToSend & "</payload></packet>")
         End If
         Thread.Sleep(SecondPause) 'necessary to pause the server processing so the data does not become jumbled before sending.
         GameTimer.Start()

@@ -66,9 +66,11 @@ Public Class RunningProgram
     Implements IDisposable
     Public ReadOnly Process As Process
     Public ReadOnly Console As TextCollector
+    Private ReadOnly InTerminal As Boolean
 
     Public Sub New(ByVal ExeName As String, ByVal Arguments As String, Optional ByVal InTerminal As Boolean = True)
         Dim Command As String = "mono " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ExeName) & " " & Arguments
+        Me.InTerminal = InTerminal
         Dim Info As New ProcessStartInfo("script", "-qfc """ & Command & """ /dev/null")
         If Not InTerminal Then Info = New ProcessStartInfo("mono", Command.Substring(5))
         Info.UseShellExecute = False
@@ -92,8 +94,11 @@ Public Class RunningProgram
 
     ''' <summary>Ends the server with its own x key; anything still running is killed.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Not Process.HasExited Then Press("x")
-        If Not Process.WaitForExit(5000) Then Process.Kill()
+        If InTerminal And Not Process.HasExited Then
+            Press("x")
+            Process.WaitForExit(5000)
+        End If
+        If Not Process.HasExited Then Process.Kill()
         Process.WaitForExit()
     End Sub
 End Class
