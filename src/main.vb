@@ -1038,8 +1038,8 @@ Partial Module main
     Private Sub ClientPool_Disconnected(ByVal sender As Object, ByVal e As System.EventArgs) Handles ClientPool.Disconnected
         ' A direct player whose port no socket in the pool has any more has left. Relay IDs (above
         ' 100000) never match a socket and stay.
-        For PreviousAdd = UBound(RemotePlayers) To 1 Step -1
-            Dim RegPlayer As Integer = CLng(PlayerIndexPart(RemotePlayers(PreviousAdd)))
+        For I = UBound(RemotePlayers) To 1 Step -1
+            Dim RegPlayer As Integer = CLng(PlayerIndexPart(RemotePlayers(I)))
             For Each wsk As Winsock In ClientPool.Values
                 If wsk.RemotePort = RegPlayer Then
                     RegPlayer = 0
@@ -1048,7 +1048,7 @@ Partial Module main
             Next
             If RegPlayer > 0 And RegPlayer <= 100000 Then
                 Console.WriteLine(GetRemotePlayer(RegPlayer) & " disconnected.")
-                RemoveAt(RemotePlayers, PreviousAdd)
+                RemoveAt(RemotePlayers, I)
             End If
         Next
     End Sub

@@ -69,6 +69,15 @@ Public Class GameInputTests
         Return Enumerable.Range(0, 24).First(Function(I) Fits(Game.GetRoom(I, Red)))
     End Function
 
+    ''' <summary>A game whose red player, on turn, has found the virus and holds the three cards.</summary>
+    Private Function GameWithTheVirusFound() As GameSession
+        Dim Game = StartGame()
+        Game.Players(0).FoundVirus = True
+        GiveCards(Game, 0)
+        main.ChangePhase(main.GamePhases.TurnStart)
+        Return Game
+    End Function
+
     Private Shared Sub GiveCards(ByVal Game As GameSession, ByVal Index As Integer)
         Game.Players(Index).HasRedCard = True
         Game.Players(Index).HasYellowCard = True
@@ -140,9 +149,7 @@ Public Class GameInputTests
         Key("0")
         Cues.Expect("sml:VIRUS_BLUE|VIRUS_PROBE:", 1)
 
-        Game.Players(0).FoundVirus = True
-        GiveCards(Game, 0)
-        main.ChangePhase(main.GamePhases.TurnStart)
+        Game = GameWithTheVirusFound()
         Key("v")
         Cues.Expect("sml:VIRUS_YOU_FOUND_ME_TRY_AND_STOP_ME", 1)
     End Sub
@@ -275,10 +282,7 @@ Public Class GameInputTests
 
     <Fact>
     Public Sub TheVirusRoomAndDeathCodeWinTheGame()
-        Dim Game = StartGame()
-        Game.Players(0).FoundVirus = True
-        GiveCards(Game, 0)
-        main.ChangePhase(main.GamePhases.TurnStart)
+        Dim Game = GameWithTheVirusFound()
         Key("v")
         Key(RoomCode(Game.VirusRoom))
         Key(Game.VirusCode)
@@ -290,10 +294,7 @@ Public Class GameInputTests
 
     <Fact>
     Public Sub AVirusAttackThatMissesLosesTheFind()
-        Dim Game = StartGame()
-        Game.Players(0).FoundVirus = True
-        GiveCards(Game, 0)
-        main.ChangePhase(main.GamePhases.TurnStart)
+        Dim Game = GameWithTheVirusFound()
         Key("v")
         Key(RoomCode((Game.VirusRoom + 1) Mod 24))
         Cues.Expect("sml:VIRUS_HA_HA_HA" & vbCrLf, 1)

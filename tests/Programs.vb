@@ -50,12 +50,17 @@ Public Class TextCollector
 
     ''' <summary>Waits until Expected has come Times times, and fails the test if it does not.</summary>
     Public Sub Expect(ByVal Expected As String, Optional ByVal Seconds As Integer = 10, Optional ByVal Times As Integer = 1)
+        Assert.True(WaitUntil(Function() Count(Expected) >= Times, Seconds), "Expected """ & Expected & """ in:" & vbLf & Text)
+    End Sub
+
+    ''' <summary>Waits until Condition holds or Seconds have passed, and tells whether it holds.</summary>
+    Public Shared Function WaitUntil(ByVal Condition As Func(Of Boolean), ByVal Seconds As Integer) As Boolean
         Dim Deadline As Date = Now.AddSeconds(Seconds)
-        Do While Count(Expected) < Times And Now < Deadline
+        Do Until Condition() Or Now > Deadline
             Thread.Sleep(50)
         Loop
-        Assert.True(Count(Expected) >= Times, "Expected """ & Expected & """ in:" & vbLf & Text)
-    End Sub
+        Return Condition()
+    End Function
 End Class
 
 ''' <summary>

@@ -56,11 +56,7 @@ Public Class RelayTests
             Bob.Received.Expect("_ROOM")
             Bob.Send("000")
             Dim RoomCode As New Text.RegularExpressions.Regex("\n\d \d\r\n")
-            Dim Deadline As Date = Now.AddSeconds(5)
-            Do Until RoomCode.IsMatch(Bob.Received.Text) Or Now > Deadline
-                Thread.Sleep(50)
-            Loop
-            Assert.Matches(RoomCode, Bob.Received.Text)
+            Assert.True(TextCollector.WaitUntil(Function() RoomCode.IsMatch(Bob.Received.Text), 5), Bob.Received.Text)
             Thread.Sleep(1000)
             Assert.DoesNotMatch(RoomCode, Alice.Received.Text)
         End Using

@@ -25,11 +25,7 @@ Public Class ServerTests
             ' The next retry goes to the mediator host given.
             Dim Relay As New TcpListener(Net.IPAddress.Loopback, 17858)
             Relay.Start()
-            Dim Deadline As Date = Now.AddSeconds(7)
-            Do Until Relay.Pending() Or Now > Deadline
-                Thread.Sleep(50)
-            Loop
-            Assert.True(Relay.Pending())
+            Assert.True(TextCollector.WaitUntil(Function() Relay.Pending(), 7))
             Relay.Stop()
         End Using
     End Sub
@@ -50,11 +46,7 @@ Public Class ServerTests
 
             Alice.Send("x")
             Alice.Received.Expect("Goodbye!")
-            Dim Deadline As Date = Now.AddSeconds(5)
-            Do Until Alice.Received.Ended Or Now > Deadline
-                Thread.Sleep(50)
-            Loop
-            Assert.True(Alice.Received.Ended)
+            Assert.True(TextCollector.WaitUntil(Function() Alice.Received.Ended, 5))
         End Using
     End Sub
 

@@ -60,6 +60,10 @@ Namespace Winsock_Orcas
             Connection = Client
             RemotePort = CType(Client.RemoteEndPoint, IPEndPoint).Port
             CurrentState = WinsockStates.Connected
+        End Sub
+
+        ''' <summary>Starts reading an accepted client, once its events have handlers.</summary>
+        Friend Sub StartReceiving()
             StartThread(AddressOf ReceiveLoop)
         End Sub
 
@@ -171,6 +175,7 @@ Namespace Winsock_Orcas
             SyncLock Clients
                 Clients.Add(Member)
             End SyncLock
+            Member.StartReceiving()
         End Sub
 
         Private Sub MemberDisconnected(ByVal sender As Object, ByVal e As EventArgs)
