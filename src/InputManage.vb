@@ -6,6 +6,9 @@ Partial Module main
     ''' it holds the keys it needs, and later keys of the same input are ignored.
     ''' </summary>
     Public Sub InputManage(ByVal Input As String, ByVal Sourceport As Integer, ByVal TimedOut As Boolean)
+        ' The console's n clears the session before the skill prompt comes: as in the tick, the old
+        ' game's phases from TurnStart on take no keys until then.
+        If GameSession Is Nothing AndAlso GamePhase >= GamePhases.TurnStart Then Exit Sub
         For Each Key As Char In Input.ToLower.Replace(vbCr, "").Replace(vbLf, "")
             ' Digits are 0, 1 and 2 (base 3); shot keys add r, the fourth virus death code value.
             Dim KeysTaken As String = "012r", KeysNeeded As Integer = 1
@@ -138,9 +141,11 @@ Partial Module main
                 ChangePhase(GamePhases.DefendFromPlayer)
 
             Case GamePhases.DefendFromPlayer
-                ShotCheck(AttackedPlayer, PVPShot)
+                ' Cleared before the check ends the turn: the next player may already be attacking.
+                Dim Defender As Integer = AttackedPlayer, Shot As String = PVPShot
                 AttackedPlayer = -1
                 PVPShot = ""
+                ShotCheck(Defender, Shot)
 
             Case GamePhases.AttackVirus
                 If GameSession.GetRoomIndex(GameInput) = GameSession.VirusRoom Then

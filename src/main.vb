@@ -868,7 +868,7 @@ Partial Module main
         ElseIf HelperFuncs.FindTagValue(strData, "disconnected") <> "" Then
             Dim DisconnectedPort As Integer
             If Integer.TryParse(HelperFuncs.FindTagValue(strData, "from"), DisconnectedPort) Then
-                If GetRemotePlayer(DisconnectedPort) <> "" Then
+                If CLng(PlayerIndexPart(GetRemotePlayer(DisconnectedPort))) <> 0 Then
                     Console.WriteLine(GetRemotePlayer(DisconnectedPort) & " disconnected.")
                 End If
             End If

@@ -281,6 +281,25 @@ Public Class GameInputTests
     End Sub
 
     <Fact>
+    Public Sub AnAttackDuringTheTurnChangeOfATimedOutDefenceReachesItsDefender()
+        StartGame()
+        Key("b")
+        Key("1")
+        ' The tick times blue's shields out on its own thread; blue attacks while its turn is still
+        ' being announced.
+        Dim Tick As New Thread(Sub() main.InputManage("", 0, True))
+        Tick.Start()
+        Cues.Expect("Status: ", 5)
+        Key("r")
+        Key("1")
+        Tick.Join()
+        Assert.Contains("sml:VIRUS_RED:", Cues.Text)
+        Assert.Contains("|VIRUS_SHIELD", Cues.Text)
+        ' ChangePhase writes a caught exception's stack trace to the console.
+        Assert.DoesNotContain("at OVEMU_Server.", Cues.Text)
+    End Sub
+
+    <Fact>
     Public Sub TheVirusRoomAndDeathCodeWinTheGame()
         Dim Game = GameWithTheVirusFound()
         Key("v")

@@ -64,10 +64,15 @@ Public Class RelayTests
 
     <Fact>
     Public Sub ARelayPlayerWhoLeavesIsReported()
-        Using Relay = StartRelay(), Server = ServerWithSession(Relay), Bob As New Player(17859)
+        Using Relay = StartRelay(), Server = ServerWithSession(Relay), Stranger As New Player(17859), Bob As New Player(17859)
+            ' A player who leaves without a name is not reported.
+            Stranger.Send("k")
+            Stranger.Received.Expect("send player name")
+            Stranger.Dispose()
             Bob.Register("Bob", Server.Console)
             Bob.Dispose()
-            Server.Console.Expect("Bob.100001 disconnected.")
+            Server.Console.Expect("Bob.100002 disconnected.")
+            Assert.DoesNotContain("Server.0 disconnected.", Server.Console.Text)
         End Using
     End Sub
 

@@ -63,6 +63,17 @@ Public Class ServerTests
             Server.Console.Expect("OVEmuServer Start")
             Server.Console.Expect("sml:BSAT_ENTER_SKILL")
 
+            ' n in a game in progress, and a player's key before the new game has begun.
+            For Each Keys In {"00", "01", "02", "10", "11"}
+                Alice.Send(Keys)
+                Thread.Sleep(700)
+            Next
+            Alice.Received.Expect("Status: R")
+            Server.Press("n")
+            Alice.Received.Expect("Status: " & vbCrLf, Times:=2)
+            Alice.Send("m")
+            Bob.Received.Expect("sml:BSAT_ENTER_SKILL" & vbCrLf, Times:=2)
+
             Server.Press("x")
             Alice.Received.Expect("Shutdown")
             Assert.True(Server.Process.WaitForExit(5000))
