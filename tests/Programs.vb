@@ -131,6 +131,15 @@ Public Class Player
         Connection.GetStream().Write(Bytes, 0, Bytes.Length)
     End Sub
 
+    ''' <summary>At the skill prompt: skill 0 and four secret codes, up to the first turn's status.</summary>
+    Public Sub StartAGame()
+        For Each Keys In {"00", "01", "02", "10", "11"}
+            Send(Keys)
+            Thread.Sleep(700)
+        Next
+        Received.Expect("Status: R")
+    End Sub
+
     Public Sub Register(ByVal Name As String, ByVal Console As TextCollector)
         Send("P" & Name & vbCrLf)
         Console.Expect(Name & ".")

@@ -47,11 +47,7 @@ Public Class RelayTests
             Alice.Register("Alice", Server.Console)
             Server.Press("n")
             Bob.Received.Expect("sml:BSAT_ENTER_SKILL")
-            For Each Keys In {"00", "01", "02", "10", "11"}
-                Bob.Send(Keys)
-                Thread.Sleep(700)
-            Next
-            Bob.Received.Expect("Status: R")
+            Bob.StartAGame()
             Bob.Send("m")
             Bob.Received.Expect("_ROOM")
             Bob.Send("000")

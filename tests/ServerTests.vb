@@ -64,11 +64,7 @@ Public Class ServerTests
             Server.Console.Expect("sml:BSAT_ENTER_SKILL")
 
             ' n in a game in progress, and a player's key before the new game has begun.
-            For Each Keys In {"00", "01", "02", "10", "11"}
-                Alice.Send(Keys)
-                Thread.Sleep(700)
-            Next
-            Alice.Received.Expect("Status: R")
+            Alice.StartAGame()
             Server.Press("n")
             Alice.Received.Expect("Status: " & vbCrLf, Times:=2)
             Alice.Send("m")
