@@ -262,13 +262,14 @@ Public Class GameSession
     End Sub
 
     Private Sub ShuffleRooms(ByRef shuffleArray() As Rooms)
-        Dim r As Random = New Random
+        ' Static keeps one generator for the constructor's five passes, so they do not reseed alike.
+        Static r As Random = New Random
         Dim randomNumber As Integer
         Dim i As Integer
         Dim temp As Object
 
         For i = 0 To shuffleArray.Length - 1
-            randomNumber = r.Next(0, shuffleArray.Length - 1)
+            randomNumber = r.Next(i, shuffleArray.Length)
             temp = shuffleArray(i)
             shuffleArray(i) = shuffleArray(randomNumber)
             shuffleArray(randomNumber) = temp
@@ -301,7 +302,7 @@ Public Class GameSession
         For i = 0 To shuffleArray.Length - 1
             ' For each spot in the array, pick
             ' a random item to swap into that spot.
-            randomNumber = r.Next(0, shuffleArray.Length - 1)
+            randomNumber = r.Next(i, shuffleArray.Length)
             temp = shuffleArray(i)
             shuffleArray(i) = shuffleArray(randomNumber)
             shuffleArray(randomNumber) = temp
@@ -574,7 +575,7 @@ Public Class GameSession
         For i = 0 To PlayerArray.Length - 1
             ' For each spot in the array, pick
             ' a random item to swap into that spot.
-            randomNumber = r.Next(0, PlayerArray.Length - 1)
+            randomNumber = r.Next(i, PlayerArray.Length)
             temp = PlayerArray(i)
             PlayerArray(i) = PlayerArray(randomNumber)
             PlayerArray(randomNumber) = temp

@@ -151,6 +151,8 @@ Module HelperFuncs
         ' InStr is 1-based, and the opening tag is TagValue plus two characters. For
         ' "<a>xy</a>": 1 + 1 + 2 = 4, the end tag is at 6, the length is 2, giving "xy".
         ' Matching ignores case and uses the first occurrence only.
+        ' Without the opening tag there is no value.
+        If InStr(SearchString.ToLower, StartTag.ToLower, CompareMethod.Text) = 0 Then Return ""
         StartPos = InStr(SearchString.ToLower, StartTag.ToLower, CompareMethod.Text) + TagValue.Length + 2
         TagLength = CInt(InStr(SearchString.ToLower, EndTag.ToLower, CompareMethod.Text) - StartPos)
         ' A missing closing tag gives a negative length, so Mid throws and an empty string is
@@ -171,9 +173,12 @@ Module HelperFuncs
         Dim StartPos As Long
         Dim TagLength As Integer
         OrgStart = InStr(SearchString.ToLower, StartTag.ToLower, CompareMethod.Text)
+        ' Without an opening tag and a closing tag after it there is no element, and the text
+        ' stays as it is.
+        If OrgStart = 0 OrElse InStr(CInt(OrgStart), SearchString.ToLower, EndTag.ToLower, CompareMethod.Text) = 0 Then Return SearchString
         ' The closing tag is TagValue plus three characters, so StartPos lands just past it.
         ' For "<a>1</a>xyz" the end tag is at 5, StartPos is 9 and the element length is 8.
-        StartPos = InStr(SearchString.ToLower, EndTag.ToLower, CompareMethod.Text) + TagValue.Length + 3
+        StartPos = InStr(CInt(OrgStart), SearchString.ToLower, EndTag.ToLower, CompareMethod.Text) + TagValue.Length + 3
         TagLength = CInt(StartPos - OrgStart)
         Dim tag As String
         tag = Mid(SearchString, CInt(OrgStart), TagLength)
@@ -184,10 +189,10 @@ Module HelperFuncs
         End If
         Dim FinalText As String
 
-        ' The tail after the element is removed and then appended again. Replace is
-        ' case-sensitive, but both pieces are cut from SearchString, so they match. Identical
-        ' copies elsewhere are replaced too.
-        FinalText = Replace(SearchString, newtext, "")
+        ' The tail after the element is cut off and then appended again. Replace is
+        ' case-sensitive, but the element is cut from SearchString, so it matches. Identical
+        ' copies before it are replaced too.
+        FinalText = Left(SearchString, SearchString.Length - newtext.Length)
         ' The new tags use the case of TagValue, not the case found in the text.
         FinalText = Replace(FinalText, tag, (StartTag & NewValue & EndTag))
 

@@ -90,7 +90,7 @@ Partial Module main
                     Try
                         ' Creates an empty "<name>.tmp" file in the temp folder. A failure here is
                         ' ignored.
-                        File.Create(IO.Path.GetTempPath() & FileName & ".tmp")
+                        File.Create(IO.Path.GetTempPath() & FileName & ".tmp").Close()
                     Catch ex As Exception
                     End Try
                 End If
@@ -870,6 +870,7 @@ Partial Module main
             If Integer.TryParse(HelperFuncs.FindTagValue(strData, "from"), DisconnectedPort) Then
                 If CLng(PlayerIndexPart(GetRemotePlayer(DisconnectedPort))) <> 0 Then
                     Console.WriteLine(GetRemotePlayer(DisconnectedPort) & " disconnected.")
+                    RemoveAt(RemotePlayers, Array.IndexOf(RemotePlayers, GetRemotePlayer(DisconnectedPort)))
                 End If
             End If
         End If

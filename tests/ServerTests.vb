@@ -78,9 +78,10 @@ Public Class ServerTests
 
     <Fact>
     Public Sub APlayerWhoLeavesIsDroppedAndTheOthersStay()
-        Using Server = RunningProgram.Server(), Alice As New Player(), Bob As New Player()
-            Alice.Register("Alice", Server.Console)
+        Using Server = RunningProgram.Server(), Alice As New Player(), Bob As New Player(), Stranger As New Player()
+            ' Alice is the last registered player, and the stranger has no name.
             Bob.Register("Bob", Server.Console)
+            Alice.Register("Alice", Server.Console)
             Dim BobPort As Integer = Bob.LocalPort
             Bob.Dispose()
             Server.Console.Expect("Bob." & BobPort & " disconnected.")
