@@ -151,9 +151,10 @@ Module HelperFuncs
         ' InStr is 1-based, and the opening tag is TagValue plus two characters. For
         ' "<a>xy</a>": 1 + 1 + 2 = 4, the end tag is at 6, the length is 2, giving "xy".
         ' Matching ignores case and uses the first occurrence only.
+        StartPos = InStr(SearchString.ToLower, StartTag.ToLower, CompareMethod.Text)
         ' Without the opening tag there is no value.
-        If InStr(SearchString.ToLower, StartTag.ToLower, CompareMethod.Text) = 0 Then Return ""
-        StartPos = InStr(SearchString.ToLower, StartTag.ToLower, CompareMethod.Text) + TagValue.Length + 2
+        If StartPos = 0 Then Return ""
+        StartPos += TagValue.Length + 2
         TagLength = CInt(InStr(SearchString.ToLower, EndTag.ToLower, CompareMethod.Text) - StartPos)
         ' A missing closing tag gives a negative length, so Mid throws and an empty string is
         ' returned.
@@ -175,10 +176,12 @@ Module HelperFuncs
         OrgStart = InStr(SearchString.ToLower, StartTag.ToLower, CompareMethod.Text)
         ' Without an opening tag and a closing tag after it there is no element, and the text
         ' stays as it is.
-        If OrgStart = 0 OrElse InStr(CInt(OrgStart), SearchString.ToLower, EndTag.ToLower, CompareMethod.Text) = 0 Then Return SearchString
+        If OrgStart = 0 Then Return SearchString
+        StartPos = InStr(CInt(OrgStart), SearchString.ToLower, EndTag.ToLower, CompareMethod.Text)
+        If StartPos = 0 Then Return SearchString
         ' The closing tag is TagValue plus three characters, so StartPos lands just past it.
         ' For "<a>1</a>xyz" the end tag is at 5, StartPos is 9 and the element length is 8.
-        StartPos = InStr(CInt(OrgStart), SearchString.ToLower, EndTag.ToLower, CompareMethod.Text) + TagValue.Length + 3
+        StartPos += TagValue.Length + 3
         TagLength = CInt(StartPos - OrgStart)
         Dim tag As String
         tag = Mid(SearchString, CInt(OrgStart), TagLength)
