@@ -39,7 +39,7 @@ Module HelperFuncs
     ''' <summary>
     ''' Zero parts are omitted. 90061 gives "1 day, 1 hour, 1 minute, 1 second".
     ''' </summary>
-    Public Function SecondsToText2(ByVal Seconds As Long) As String
+    Public Function SecondsToText(ByVal Seconds As Long) As String
         Dim NewText As String = ""
         If Seconds <= 0 Then
             Return ("0 seconds")

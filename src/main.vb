@@ -42,7 +42,7 @@ Partial Module main
     Dim GameInput As String = "", AttackedPlayer As Integer, PVPShot As String
     Dim FirstRound As Boolean
     Dim PhaseStartTime As Int64
-    Dim StatusUpdateQueue As String, SectorUpdateQueue As String, PRobeDestroyQueue As String
+    Dim StatusUpdateQueue As String, SectorUpdateQueue As String, ProbeDestroyQueue As String
     Dim PlayerShields As Integer
     Dim GameLengthMinutes As Integer
 
@@ -111,12 +111,12 @@ Partial Module main
             .Connect()
         End With
 
-        Dim command_line As String = ""
+        Dim KeyPressed As String = ""
         Do
             ' Keys are read without echo. Enter becomes CRLF, which matches no command.
-            command_line = Console.ReadKey(True).KeyChar.ToString().ToLower()
-            If command_line = vbCr Then command_line = vbCrLf
-            If command_line = "n" Then
+            KeyPressed = Console.ReadKey(True).KeyChar.ToString().ToLower()
+            If KeyPressed = vbCr Then KeyPressed = vbCrLf
+            If KeyPressed = "n" Then
                 ' Clearing the session first keeps the tick handler away from session logic until
                 ' NewGame builds a new one. Code-prompt timeouts still run because they are
                 ' checked before the session test.
@@ -131,15 +131,15 @@ Partial Module main
                 PVPShot = ""
                 FirstRound = True
                 EasterEggCount = 0 : EasterEggActivated = False
-                command_line = ""
+                KeyPressed = ""
                 ChangePhase(GamePhases.NewGame)
             End If
-            If command_line = "x" Then
+            If KeyPressed = "x" Then
                 OutSend("Shutdown")
-                command_line = ""
+                KeyPressed = ""
                 End
             End If
-            If command_line.ToLower = "s" Then
+            If KeyPressed.ToLower = "s" Then
                 If SUPRESSPROXYERRORS Then
                     SUPRESSPROXYERRORS = False
                     Console.WriteLine("Showing proxy error messages.")
@@ -151,12 +151,12 @@ Partial Module main
             ' The manual send with 'k' works only under a debugger. Any "\n" typed in the box
             ' becomes CRLF.
             If Debugger.IsAttached Then
-                If command_line = "k" Then
+                If KeyPressed = "k" Then
                     OutSend(Replace(InputBox("Yes?", "What are you sending?"), "\n", vbCrLf) & vbCrLf)
-                    command_line = ""
+                    KeyPressed = ""
                 End If
             End If
-            command_line = ""
+            KeyPressed = ""
         Loop
 
     End Sub
@@ -204,7 +204,7 @@ Partial Module main
         GameTimer.Stop()
         ' Speed value appended after ":" to each cue in this phase. AttackPlayer picks fresh
         ' values between lines, so consecutive lines can play at different speeds.
-        Dim tcode As String = PickSpeed.ToString.Trim
+        Dim Speed As String = PickSpeed.ToString.Trim
         PhaseStartTime = GetEpochTime()
         GamePhase = Phase
         GameInput = ""
@@ -297,25 +297,25 @@ Partial Module main
 
                     ' "VIRUS_SHIELD" gets an "S" unless exactly one shield remains, so the spoken
                     ' word agrees with the count.
-                    OutSend("sml:VIRUS_" & GameSession.GetPlayerTurnSML & ":" & tcode & vbCrLf & _
-                        "sml:VIRUS_ACTIVATE:" & tcode & "|VIRUS_DIGITS_" & PlayerShields.ToString.Trim & ":" & tcode & "|VIRUS_SHIELD" & _
-                        IIf(PlayerShields = 1, ":" & tcode, "S:" & tcode) & vbCrLf)
+                    OutSend("sml:VIRUS_" & GameSession.GetPlayerTurnSML & ":" & Speed & vbCrLf & _
+                        "sml:VIRUS_ACTIVATE:" & Speed & "|VIRUS_DIGITS_" & PlayerShields.ToString.Trim & ":" & Speed & "|VIRUS_SHIELD" & _
+                        IIf(PlayerShields = 1, ":" & Speed, "S:" & Speed) & vbCrLf)
 
                 Case GamePhases.AttackVirus
                     OutSend("sml:VIRUS_YOU_FOUND_ME_TRY_AND_STOP_ME" & vbCrLf)
 
                 Case GamePhases.AttackPlayer
-                    OutSend("sml:VIRUS_" & GameSession.GetPlayerTurnSML & ":" & tcode & "|VIRUS_IS_ATTACKING:" & tcode & _
-                        "|VIRUS_" & GameSession.GetPlayerTurnSML(AttackedPlayer) & ":" & tcode & vbCrLf)
-                    tcode = PickSpeed.ToString.Trim
+                    OutSend("sml:VIRUS_" & GameSession.GetPlayerTurnSML & ":" & Speed & "|VIRUS_IS_ATTACKING:" & Speed & _
+                        "|VIRUS_" & GameSession.GetPlayerTurnSML(AttackedPlayer) & ":" & Speed & vbCrLf)
+                    Speed = PickSpeed.ToString.Trim
                     Select Case GetRandom(0, 3)
                         Case 0
-                            OutSend("sml:VIRUS_WHAT_FUN:" & tcode & vbCrLf)
+                            OutSend("sml:VIRUS_WHAT_FUN:" & Speed & vbCrLf)
                         Case 1
-                            OutSend("sml:VIRUS_HOW_AMUSING:" & tcode & vbCrLf)
+                            OutSend("sml:VIRUS_HOW_AMUSING:" & Speed & vbCrLf)
                     End Select
-                    tcode = PickSpeed.ToString.Trim
-                    OutSend("sml:VIRUS_" & GameSession.GetPlayerTurnSML & ":" & tcode & "|VIRUS_TAKE_YOUR_BEST_SHOT:" & tcode & vbCrLf)
+                    Speed = PickSpeed.ToString.Trim
+                    OutSend("sml:VIRUS_" & GameSession.GetPlayerTurnSML & ":" & Speed & "|VIRUS_TAKE_YOUR_BEST_SHOT:" & Speed & vbCrLf)
                 Case GamePhases.DefendFromPlayer
                     Dim PlayerShieldHits As Integer = 2
                     If Not GameSession.Players(AttackedPlayer).IsProbe Then
@@ -326,9 +326,9 @@ Partial Module main
                     End If
                     PlayerShields = PlayerShieldHits
                     If GetRandom(0, 4) = 0 Then PlayerShields -= 1
-                    OutSend("sml:VIRUS_" & GameSession.GetPlayerTurnSML(AttackedPlayer) & ":" & tcode & vbCrLf & _
-                        "sml:VIRUS_ACTIVATE:" & tcode & "|VIRUS_DIGITS_" & PlayerShields.ToString.Trim & ":" & tcode & "|VIRUS_SHIELD" & _
-                        IIf(PlayerShields = 1, ":" & tcode, "S:" & tcode) & vbCrLf)
+                    OutSend("sml:VIRUS_" & GameSession.GetPlayerTurnSML(AttackedPlayer) & ":" & Speed & vbCrLf & _
+                        "sml:VIRUS_ACTIVATE:" & Speed & "|VIRUS_DIGITS_" & PlayerShields.ToString.Trim & ":" & Speed & "|VIRUS_SHIELD" & _
+                        IIf(PlayerShields = 1, ":" & Speed, "S:" & Speed) & vbCrLf)
             End Select
         Catch ex As Exception
             Console.Write(ex.Message & vbCrLf & ex.StackTrace & vbCrLf)
@@ -508,14 +508,14 @@ Partial Module main
                         For I = 0 To UBound(GameSession.Players) Step 2
                             If GameSession.Players(I).ProbeFound Then ProbeFound += 1
                         Next
-                        Dim PlayerPrompted0 As Boolean = False
-                        If PRobeDestroyQueue <> "" AndAlso GamePhase = GamePhases.TurnStart AndAlso GameInput = "" Then
-                            OutSend(PRobeDestroyQueue)
-                            PlayerPrompted0 = True
+                        Dim ProbeDestroySent As Boolean = False
+                        If ProbeDestroyQueue <> "" AndAlso GamePhase = GamePhases.TurnStart AndAlso GameInput = "" Then
+                            OutSend(ProbeDestroyQueue)
+                            ProbeDestroySent = True
                             ' The destroyed colour is read back from the queued text, tested in
                             ' the order red, yellow, green, blue. If that colour's probe holds the
                             ' current turn, the turn passes on.
-                            If InStr(PRobeDestroyQueue.ToLower, "red") > 0 Then
+                            If InStr(ProbeDestroyQueue.ToLower, "red") > 0 Then
                                 For I = 0 To UBound(GameSession.Players) Step 2
                                     If GameSession.Players(I).Color = Global.OVEMU_Server.GameSession.Colors.Red Then
                                         GameSession.Players(I).ProbeFound = False
@@ -525,7 +525,7 @@ Partial Module main
                                     GameSession.NextTurn()
                                     ChangePhase(GamePhases.TurnStart)
                                 End If
-                            ElseIf InStr(PRobeDestroyQueue.ToLower, "yellow") > 0 Then
+                            ElseIf InStr(ProbeDestroyQueue.ToLower, "yellow") > 0 Then
                                 For I = 0 To UBound(GameSession.Players) Step 2
                                     If GameSession.Players(I).Color = Global.OVEMU_Server.GameSession.Colors.Yellow Then
                                         GameSession.Players(I).ProbeFound = False
@@ -535,7 +535,7 @@ Partial Module main
                                     GameSession.NextTurn()
                                     ChangePhase(GamePhases.TurnStart)
                                 End If
-                            ElseIf InStr(PRobeDestroyQueue.ToLower, "green") > 0 Then
+                            ElseIf InStr(ProbeDestroyQueue.ToLower, "green") > 0 Then
                                 For I = 0 To UBound(GameSession.Players) Step 2
                                     If GameSession.Players(I).Color = Global.OVEMU_Server.GameSession.Colors.Green Then
                                         GameSession.Players(I).ProbeFound = False
@@ -545,7 +545,7 @@ Partial Module main
                                     GameSession.NextTurn()
                                     ChangePhase(GamePhases.TurnStart)
                                 End If
-                            ElseIf InStr(PRobeDestroyQueue.ToLower, "blue") > 0 Then
+                            ElseIf InStr(ProbeDestroyQueue.ToLower, "blue") > 0 Then
                                 For I = 0 To UBound(GameSession.Players) Step 2
                                     If GameSession.Players(I).Color = Global.OVEMU_Server.GameSession.Colors.Blue Then
                                         GameSession.Players(I).ProbeFound = False
@@ -556,9 +556,9 @@ Partial Module main
                                     ChangePhase(GamePhases.TurnStart)
                                 End If
                             End If
-                            PRobeDestroyQueue = ""
+                            ProbeDestroyQueue = ""
                         End If
-                        If Not PlayerPrompted0 Then
+                        If Not ProbeDestroySent Then
                             Dim CurrentTime As Long = GetEpochTime()
                             ' With one found probe a destruction is scheduled under 240 seconds
                             ' left, with two under 300, three under 420, and four under 480.
@@ -566,15 +566,15 @@ Partial Module main
                                 (GameSession.GameEndTime - CurrentTime < 300 And ProbeFound = 2) Or _
                                 (GameSession.GameEndTime - CurrentTime < 420 And ProbeFound = 3) Or _
                                 (GameSession.GameEndTime - CurrentTime < 480 And ProbeFound = 4) Then
-                                Dim Looped As Boolean = False
+                                Dim ProbeChosen As Boolean = False
                                 ' Picks colours at random until one with a found probe turns up.
                                 ' The condition above guarantees at least one exists.
-                                Do Until Looped
-                                    Dim ProbeColor1 = GetRandom(0, 4)
+                                Do Until ProbeChosen
+                                    Dim ProbeColor = GetRandom(0, 4)
                                     For I = 0 To UBound(GameSession.Players) Step 2
-                                        If GameSession.Players(I).Color = ProbeColor1 And GameSession.Players(I).ProbeFound Then
-                                            Looped = True
-                                            PRobeDestroyQueue = "sml:SND_WHISTLE2" & vbCrLf & "sml:SND_EXPLOSION" & vbCrLf & "sml:VIRUS_" & CType(ProbeColor1, Global.OVEMU_Server.GameSession.Colors).ToString.ToUpper & _
+                                        If GameSession.Players(I).Color = ProbeColor And GameSession.Players(I).ProbeFound Then
+                                            ProbeChosen = True
+                                            ProbeDestroyQueue = "sml:SND_WHISTLE2" & vbCrLf & "sml:SND_EXPLOSION" & vbCrLf & "sml:VIRUS_" & CType(ProbeColor, Global.OVEMU_Server.GameSession.Colors).ToString.ToUpper & _
                                                 "|VIRUS_PROBE|VIRUS_DESTROYED" & vbCrLf & VirusTaunt() & vbCrLf
                                             Exit For
                                         End If
@@ -592,10 +592,10 @@ Partial Module main
                         If GameSession.YellowSectorShutdown Then SectorsShutdown += 1
                         If GameSession.GreenSectorShutdown Then SectorsShutdown += 1
                         If GameSession.BlueSectorShutdown Then SectorsShutdown += 1
-                        Dim PlayerPromped1 As Boolean = False
+                        Dim SectorUpdateSent As Boolean = False
                         If SectorUpdateQueue <> "" AndAlso GamePhase = GamePhases.TurnStart AndAlso GameInput = "" Then
                             OutSend(SectorUpdateQueue)
-                            PlayerPromped1 = True
+                            SectorUpdateSent = True
                             ' As with probes, which flag to set is read from the queued text.
                             If InStr(SectorUpdateQueue.ToLower, "red") > 0 Then
                                 GameSession.RedSectorShutdown = True
@@ -608,15 +608,15 @@ Partial Module main
                             End If
                             SectorUpdateQueue = ""
                         End If
-                        If Not PlayerPromped1 Then
+                        If Not SectorUpdateSent Then
                             Dim CurrentTime As Long = GetEpochTime()
-                            Dim VirusContained = False
+                            Dim SectorChosen = False
                             ' The first sector shuts under 540 seconds, a second under 360, and a
                             ' third under 180, so one sector always stays open.
                             If (GameSession.GameEndTime - CurrentTime < 180 And SectorsShutdown = 2) Or _
                                 (GameSession.GameEndTime - CurrentTime < 360 And SectorsShutdown = 1) Or _
                                 (GameSession.GameEndTime - CurrentTime < 540 And SectorsShutdown = 0) Then
-                                Do Until VirusContained
+                                Do Until SectorChosen
                                     Dim SectorShut = GetRandom(0, 4)
                                     ' The sector of the virus room, as seen from the current
                                     ' player's colour, is never chosen.
@@ -625,22 +625,22 @@ Partial Module main
                                             Case 0
                                                 If Not GameSession.RedSectorShutdown Then
                                                     SectorUpdateQueue = "sml:SND_ALERT" & vbCrLf & VirusNoise() & vbCrLf & "sml:VIRUS_RED|VIRUS_SECTOR_SHUT_DOWN" & vbCrLf & VirusTaunt()
-                                                    VirusContained = True
+                                                    SectorChosen = True
                                                 End If
                                             Case 1
                                                 If Not GameSession.YellowSectorShutdown Then
                                                     SectorUpdateQueue = "sml:SND_ALERT" & vbCrLf & VirusNoise() & vbCrLf & "sml:VIRUS_YELLOW|VIRUS_SECTOR_SHUT_DOWN" & vbCrLf & VirusTaunt()
-                                                    VirusContained = True
+                                                    SectorChosen = True
                                                 End If
                                             Case 2
                                                 If Not GameSession.GreenSectorShutdown Then
                                                     SectorUpdateQueue = "sml:SND_ALERT" & vbCrLf & VirusNoise() & vbCrLf & "sml:VIRUS_GREEN|VIRUS_SECTOR_SHUT_DOWN" & vbCrLf & VirusTaunt()
-                                                    VirusContained = True
+                                                    SectorChosen = True
                                                 End If
                                             Case 3
                                                 If Not GameSession.BlueSectorShutdown Then
                                                     SectorUpdateQueue = "sml:SND_ALERT" & vbCrLf & VirusNoise() & vbCrLf & "sml:VIRUS_BLUE|VIRUS_SECTOR_SHUT_DOWN" & vbCrLf & VirusTaunt()
-                                                    VirusContained = True
+                                                    SectorChosen = True
                                                 End If
                                         End Select
                                     End If
@@ -688,12 +688,12 @@ Partial Module main
     End Sub
 
 
-    Private Function VirusTaunt(Optional ByVal TauntCOuntOverride As Integer = 0) As String
+    Private Function VirusTaunt(Optional ByVal TauntCountOverride As Integer = 0) As String
         Dim Tauntout As String = "sml:"
         Dim Taunt As String = ""
         Dim TauntCount As Integer = GetRandom(1, 4)
-        If TauntCOuntOverride > 0 Then
-            TauntCount = TauntCOuntOverride
+        If TauntCountOverride > 0 Then
+            TauntCount = TauntCountOverride
         End If
         For Counter = 1 To TauntCount
             ' Every pass moves the phase clock 2 seconds later to leave time for the taunt to
