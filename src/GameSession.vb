@@ -140,7 +140,6 @@ Public Class GameSession
         Dim BlueCount As Integer = 0    'Used while allocating positive/negative rooms
         Dim RedCount As Integer = 0
         Dim YellowCount As Integer = 0
-        Dim out As Integer
 
         Dim RoomArray As Integer
 
@@ -193,29 +192,25 @@ Public Class GameSession
 
             ' Each block makes one of the three green rooms in one sector negative. Each array
             ' therefore ends with eight positive green rooms, two per sector.
-            out = GetRandom(0, 3)
-            Select Case out
+            Select Case GetRandom(0, 3)
                 Case 0 : Room(GetRoomIndex("000")).IsPositive = False
                 Case 1 : Room(GetRoomIndex("010")).IsPositive = False
                 Case 2 : Room(GetRoomIndex("012")).IsPositive = False
             End Select
 
-            out = GetRandom(0, 3)
-            Select Case out
+            Select Case GetRandom(0, 3)
                 Case 0 : Room(GetRoomIndex("200")).IsPositive = False
                 Case 1 : Room(GetRoomIndex("210")).IsPositive = False
                 Case 2 : Room(GetRoomIndex("212")).IsPositive = False
             End Select
 
-            out = GetRandom(0, 3)
-            Select Case out
+            Select Case GetRandom(0, 3)
                 Case 0 : Room(GetRoomIndex("110")).IsPositive = False
                 Case 1 : Room(GetRoomIndex("120")).IsPositive = False
                 Case 2 : Room(GetRoomIndex("122")).IsPositive = False
             End Select
 
-            out = GetRandom(0, 3)
-            Select Case out
+            Select Case GetRandom(0, 3)
                 Case 0 : Room(GetRoomIndex("020")).IsPositive = False
                 Case 1 : Room(GetRoomIndex("100")).IsPositive = False
                 Case 2 : Room(GetRoomIndex("102")).IsPositive = False
@@ -266,7 +261,7 @@ Public Class GameSession
         Static r As Random = New Random
         Dim randomNumber As Integer
         Dim i As Integer
-        Dim temp As Object
+        Dim temp As Rooms
 
         For i = 0 To shuffleArray.Length - 1
             randomNumber = r.Next(i, shuffleArray.Length)
@@ -296,7 +291,7 @@ Public Class GameSession
         Dim r As Random = New Random
         Dim randomNumber As Integer
         Dim i As Integer
-        Dim temp As Object
+        Dim temp As String
 
 
         For i = 0 To shuffleArray.Length - 1
@@ -569,7 +564,7 @@ Public Class GameSession
         Dim r As Random = New Random
         Dim randomNumber As Integer
         Dim i As Integer
-        Dim temp As Object
+        Dim temp As PlayerData
 
 
         For i = 0 To PlayerArray.Length - 1

@@ -42,7 +42,7 @@ Module HelperFuncs
     Public Function SecondsToText(ByVal Seconds As Long) As String
         Dim NewText As String = ""
         If Seconds <= 0 Then
-            Return ("0 seconds")
+            Return "0 seconds"
         End If
         Seconds = Fix(Seconds)
         Dim days As Long
@@ -146,7 +146,7 @@ Module HelperFuncs
         Dim EndTag As String
         StartTag = "<" & TagValue & ">"
         EndTag = "</" & TagValue & ">"
-        Dim StartPos As Long
+        Dim StartPos As Integer
         Dim TagLength As Integer
         ' InStr is 1-based, and the opening tag is TagValue plus two characters. For
         ' "<a>xy</a>": 1 + 1 + 2 = 4, the end tag is at 6, the length is 2, giving "xy".
@@ -155,13 +155,13 @@ Module HelperFuncs
         ' Without the opening tag there is no value.
         If StartPos = 0 Then Return ""
         StartPos += TagValue.Length + 2
-        TagLength = CInt(InStr(SearchString.ToLower, EndTag.ToLower, CompareMethod.Text) - StartPos)
+        TagLength = InStr(SearchString.ToLower, EndTag.ToLower, CompareMethod.Text) - StartPos
         ' A missing closing tag gives a negative length, so Mid throws and an empty string is
         ' returned.
         Try
-            Return Mid(SearchString, CInt(StartPos), TagLength)
+            Return Mid(SearchString, StartPos, TagLength)
         Catch ex As Exception
-            Return ("")
+            Return ""
         End Try
     End Function
 
@@ -170,25 +170,25 @@ Module HelperFuncs
         Dim EndTag As String
         StartTag = "<" & TagValue & ">"
         EndTag = "</" & TagValue & ">"
-        Dim OrgStart As Long
-        Dim StartPos As Long
+        Dim OrgStart As Integer
+        Dim StartPos As Integer
         Dim TagLength As Integer
         OrgStart = InStr(SearchString.ToLower, StartTag.ToLower, CompareMethod.Text)
         ' Without an opening tag and a closing tag after it there is no element, and the text
         ' stays as it is.
         If OrgStart = 0 Then Return SearchString
-        StartPos = InStr(CInt(OrgStart), SearchString.ToLower, EndTag.ToLower, CompareMethod.Text)
+        StartPos = InStr(OrgStart, SearchString.ToLower, EndTag.ToLower, CompareMethod.Text)
         If StartPos = 0 Then Return SearchString
         ' The closing tag is TagValue plus three characters, so StartPos lands just past it.
         ' For "<a>1</a>xyz" the end tag is at 5, StartPos is 9 and the element length is 8.
         StartPos += TagValue.Length + 3
-        TagLength = CInt(StartPos - OrgStart)
+        TagLength = StartPos - OrgStart
         Dim tag As String
-        tag = Mid(SearchString, CInt(OrgStart), TagLength)
+        tag = Mid(SearchString, OrgStart, TagLength)
         Dim newtext As String
         newtext = ""
         If (SearchString.Length > StartPos) Then
-            newtext = Mid(SearchString, CInt(StartPos), SearchString.Length)
+            newtext = Mid(SearchString, StartPos, SearchString.Length)
         End If
         Dim FinalText As String
 
@@ -202,7 +202,7 @@ Module HelperFuncs
         Try
             Return FinalText + newtext
         Catch ex As Exception
-            Return ("")
+            Return ""
         End Try
     End Function
 

@@ -95,8 +95,7 @@ Partial Module main
                     End Try
                 End If
                 If Left(Args(Counter).ToLower, 9) = "mediator=" Then
-                    Dim Params = Split(Args(Counter).ToLower, "=")
-                    PROXYADDRESS = Params(1)
+                    PROXYADDRESS = Split(Args(Counter).ToLower, "=")(1)
                 End If
                 If Args(Counter).ToLower.Trim() = "addfive" Then
                     Add5Minutes = True
@@ -139,7 +138,7 @@ Partial Module main
                 KeyPressed = ""
                 End
             End If
-            If KeyPressed.ToLower = "s" Then
+            If KeyPressed = "s" Then
                 If SUPRESSPROXYERRORS Then
                     SUPRESSPROXYERRORS = False
                     Console.WriteLine("Showing proxy error messages.")
@@ -215,8 +214,7 @@ Partial Module main
 
                 Case GamePhases.TurnStart
                     OutSend(GameSession.GameStatus() & vbCrLf)
-                    Dim BsatNoise As String = ""
-                    BsatNoise = Bsat_Plea()
+                    Dim BsatNoise As String = Bsat_Plea()
                     ' Longer BSAT pleas push the phase clock forward so the 10-second TurnStart
                     ' repeat waits for them. "sml:BSAT_HURRY" has 1 underscore and adds nothing;
                     ' "sml:BSAT_HURRY|BSAT_WE_ARE_RUNNING_OUT_OF_TIME" has 7 and adds 2 seconds.
@@ -805,7 +803,7 @@ Partial Module main
     ''' data from any client added to the pool.
     ''' </summary>
     Private Sub ClientPool_DataArrival(ByVal sender As Object, ByVal e As Winsock_Orcas.WinsockDataArrivalEventArgs) Handles ClientPool.DataArrival
-        Dim result As Byte() = (DirectCast(sender, Winsock)).Get(Of Byte())()
+        Dim result As Byte() = DirectCast(sender, Winsock).Get(Of Byte())()
         ' ASCII decoding turns bytes above 127 into "?".
         Dim strData As String = System.Text.Encoding.ASCII.GetString(result)
         ProcessInboundData(strData, e.SourcePort, DirectCast(sender, Winsock))
@@ -849,7 +847,7 @@ Partial Module main
     ''' clients connected through the proxy.
     ''' </summary>
     Private Sub ProxyConnector_DataArrival(ByVal sender As Object, ByVal e As Winsock_Orcas.WinsockDataArrivalEventArgs) Handles ProxyConnector.DataArrival
-        Dim strData As String = System.Text.Encoding.ASCII.GetString((DirectCast(sender, Winsock)).Get(Of Byte())())
+        Dim strData As String = System.Text.Encoding.ASCII.GetString(DirectCast(sender, Winsock).Get(Of Byte())())
         ' Relay messages are told apart by tag. "connected" carries the public session ID,
         ' "packet" carries a player's payload, and "disconnected" reports a player leaving.
         If HelperFuncs.FindTagValue(strData, "connected") <> "" Then
@@ -1031,7 +1029,7 @@ Partial Module main
     End Function
 
     Private Function Base3Number(ByVal Number As String) As Integer
-        Return CLng(CDbl(Mid(Number, 1, 1)) * 3) + CLng(Mid(Number, 2, 1))
+        Return CInt(Mid(Number, 1, 1)) * 3 + CInt(Mid(Number, 2, 1))
     End Function
 #End Region
 
