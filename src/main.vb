@@ -620,22 +620,22 @@ Partial Module main
                                     ' player's colour, is never chosen.
                                     If GameSession.GetRoom(GameSession.VirusRoom, GameSession.Players(GameSession.WhosTurn).Color).Sector <> SectorShut Then
                                         Select Case SectorShut
-                                            Case 0
+                                            Case Global.OVEMU_Server.GameSession.Colors.Red
                                                 If Not GameSession.RedSectorShutdown Then
                                                     SectorUpdateQueue = "sml:SND_ALERT" & vbCrLf & VirusNoise() & vbCrLf & "sml:VIRUS_RED|VIRUS_SECTOR_SHUT_DOWN" & vbCrLf & VirusTaunt()
                                                     SectorChosen = True
                                                 End If
-                                            Case 1
+                                            Case Global.OVEMU_Server.GameSession.Colors.Yellow
                                                 If Not GameSession.YellowSectorShutdown Then
                                                     SectorUpdateQueue = "sml:SND_ALERT" & vbCrLf & VirusNoise() & vbCrLf & "sml:VIRUS_YELLOW|VIRUS_SECTOR_SHUT_DOWN" & vbCrLf & VirusTaunt()
                                                     SectorChosen = True
                                                 End If
-                                            Case 2
+                                            Case Global.OVEMU_Server.GameSession.Colors.Green
                                                 If Not GameSession.GreenSectorShutdown Then
                                                     SectorUpdateQueue = "sml:SND_ALERT" & vbCrLf & VirusNoise() & vbCrLf & "sml:VIRUS_GREEN|VIRUS_SECTOR_SHUT_DOWN" & vbCrLf & VirusTaunt()
                                                     SectorChosen = True
                                                 End If
-                                            Case 3
+                                            Case Global.OVEMU_Server.GameSession.Colors.Blue
                                                 If Not GameSession.BlueSectorShutdown Then
                                                     SectorUpdateQueue = "sml:SND_ALERT" & vbCrLf & VirusNoise() & vbCrLf & "sml:VIRUS_BLUE|VIRUS_SECTOR_SHUT_DOWN" & vbCrLf & VirusTaunt()
                                                     SectorChosen = True
