@@ -285,7 +285,7 @@ Public Class GameSession
     End Sub
 
     Private Sub ShuffleCode(ByRef shuffleArray() As String)
-        ' Used to randomly shuffle the array myArray
+        ' Used to randomly shuffle the array shuffleArray
 
         ' Initialize a random number generators.
         Dim r As Random = New Random
@@ -558,7 +558,7 @@ Public Class GameSession
     End Function
 
     Private Sub ShufflePlayers(ByRef PlayerArray() As PlayerData)
-        ' Used to randomly shuffle the array myArray
+        ' Used to randomly shuffle the array PlayerArray
 
         ' Initialize a random number generator.
         Dim r As Random = New Random

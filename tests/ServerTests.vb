@@ -5,9 +5,9 @@ Public Class ServerTests
 
     <Fact>
     Public Sub StartListensTriesTheRelayAndMutesItsErrors()
-        Dim StartFile As String = Path.Combine(Path.GetTempPath(), "jobstart.tmp")
+        Dim StartFile As String = Path.Combine(Path.GetTempPath(), "serverstart.tmp")
         File.Delete(StartFile)
-        Using Server = RunningProgram.Server("startfile=JobStart mediator=127.0.0.1"), Client As New Player()
+        Using Server = RunningProgram.Server("startfile=ServerStart mediator=127.0.0.1"), Client As New Player()
             Server.Console.Expect("Server running (Beta ")
             Client.Received.Expect("connected")
             Assert.True(File.Exists(StartFile))
