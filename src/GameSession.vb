@@ -257,14 +257,14 @@ Public Class GameSession
     End Sub
 
     Private Sub ShuffleRooms(ByRef shuffleArray() As Rooms)
-        ' Static keeps one generator for the constructor's five passes, so they do not reseed alike.
-        Static r As Random = New Random
         Dim randomNumber As Integer
         Dim i As Integer
         Dim temp As Rooms
 
         For i = 0 To shuffleArray.Length - 1
-            randomNumber = r.Next(i, shuffleArray.Length)
+            ' GetRandom's one generator serves the constructor's five passes, so they do not
+            ' reseed alike.
+            randomNumber = GetRandom(i, shuffleArray.Length)
             temp = shuffleArray(i)
             shuffleArray(i) = shuffleArray(randomNumber)
             shuffleArray(randomNumber) = temp
