@@ -866,9 +866,10 @@ Partial Module main
         ElseIf HelperFuncs.FindTagValue(strData, "disconnected") <> "" Then
             Dim DisconnectedPort As Integer
             If Integer.TryParse(HelperFuncs.FindTagValue(strData, "from"), DisconnectedPort) Then
-                If CLng(PlayerIndexPart(GetRemotePlayer(DisconnectedPort))) <> 0 Then
-                    Console.WriteLine(GetRemotePlayer(DisconnectedPort) & " disconnected.")
-                    RemoveAt(RemotePlayers, Array.IndexOf(RemotePlayers, GetRemotePlayer(DisconnectedPort)))
+                Dim Departed As String = GetRemotePlayer(DisconnectedPort)
+                If CLng(PlayerIndexPart(Departed)) <> 0 Then
+                    Console.WriteLine(Departed & " disconnected.")
+                    RemoveAt(RemotePlayers, Array.IndexOf(RemotePlayers, Departed))
                 End If
             End If
         End If
